@@ -194,8 +194,8 @@ Public Class ValleRia
         ' Paths cannot be drawn inside a text block, so the block is ended here and reopened
         ' afterwards so AddText can follow.
         PCB.EndText()
-        PCB.SetColorStroke(Color.BLACK)
-        PCB.SetColorFill(Color.BLACK)
+        PCB.SetColorStroke(BaseColor.BLACK)
+        PCB.SetColorFill(BaseColor.BLACK)
         PCB.Circle(x, y, r)
         PCB.FillStroke()
         PCB.BeginText()

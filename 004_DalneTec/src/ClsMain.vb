@@ -59,7 +59,8 @@ Public Class ClsMain
             ReDim certchain(0)
             card2 = Nothing
 
-            Dim store1 As Pkcs12Store = New Pkcs12Store(New FileStream(VarPfxFile, FileMode.Open, FileAccess.Read), CType(VarPfxPass, Char()))
+            Dim store1 As Pkcs12Store = New Pkcs12StoreBuilder().Build()
+            store1.Load(New FileStream(VarPfxFile, FileMode.Open, FileAccess.Read), CType(VarPfxPass, Char()))
             Dim ee As System.Collections.IEnumerator = store1.Aliases.GetEnumerator()
             Dim primary_alias As String = ""
 
@@ -210,8 +211,8 @@ Public Class ClsMain
 
         Try
             Dim font As iTextSharp.text.pdf.BaseFont = BaseFont.CreateFont(BaseFont.TIMES_ROMAN, System.Text.Encoding.ASCII.EncodingName, BaseFont.NOT_EMBEDDED)
-            Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(New System.Drawing.Bitmap(68, 16), iTextSharp.text.Color.WHITE)
-            Dim img2 As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(New System.Drawing.Bitmap(96, 24), iTextSharp.text.Color.WHITE)
+            Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(New SkiaSharp.SKBitmap(68, 16), BaseColor.WHITE)
+            Dim img2 As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(New SkiaSharp.SKBitmap(96, 24), BaseColor.WHITE)
 
             img.SetAbsolutePosition(490, 18.4)
             img2.SetAbsolutePosition(230, 28.4)
@@ -280,7 +281,7 @@ Public Class ClsMain
             If CertType = 1 Then
                 appearance.SetCrypto(Nothing, certchain, Nothing, Nothing)
             Else
-                appearance.SetCrypto(pvtkey, certchain, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
+                appearance.SetCrypto(pvtkey, certchain, Nothing, PdfSignatureAppearance.WincerSigned)
             End If
 
             If sigCertLevel = 0 Then
@@ -290,7 +291,7 @@ Public Class ClsMain
             End If
 
             If CertType = 1 Then
-                Dim dic As PdfSignature = New PdfSignature(PdfName.ADOBE_PPKMS, PdfName.ADBE_PKCS7_SHA1)
+                Dim dic As PdfSignature = New PdfSignature(PdfName.AdobePpkms, PdfName.AdbePkcs7Sha1)
                 dic.Date = New PdfDate(appearance.SignDate)
                 dic.Name = PdfPKCS7.GetSubjectFields(certchain(0)).GetField("CN")
                 If appearance.Reason <> "" Then dic.Reason = appearance.Reason
@@ -298,7 +299,7 @@ Public Class ClsMain
                 If appearance.Contact <> "" Then dic.Contact = appearance.Contact
                 appearance.CryptoDictionary = dic
 
-                Dim exc As Hashtable = New Hashtable
+                Dim exc As New System.util.NullValueDictionary(Of PdfName, Integer)
                 exc.Add(PdfName.CONTENTS, 8002)
                 appearance.PreClose(exc)
 
