@@ -61,9 +61,8 @@ Public Class ValleRia
         n = reader.NumberOfPages
         For page = 1 To n
             document.SetPageSize(reader.GetPageSizeWithRotation(page))
+            document.NewPage()
             document.Add(New Chunk(""))
-            ' No new page is started after the last one, because document.Close ends it.
-            If page < n Then document.NewPage()
         Next
         ' step 4: cleaning up
         reader.Close()
