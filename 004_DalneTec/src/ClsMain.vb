@@ -269,7 +269,8 @@ Public Class ClsMain
 
         Try
             Dim reader As PdfReader = New PdfReader(inputPDF, System.Text.Encoding.UTF8.GetBytes(PassInputPDF))
-            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, New FileStream(OutputPDF, FileMode.Create, FileAccess.Write), "\"c, OutputPDF & ".tmp", True)
+            Dim output As New FileStream(OutputPDF, FileMode.Create, FileAccess.Write)
+            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, output, "\"c, Nothing, True)
             If signatureOnPage <= 0 Or signatureOnPage > stamper.Reader.NumberOfPages Then signatureOnPage = stamper.Reader.NumberOfPages
 
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
@@ -324,6 +325,7 @@ Public Class ClsMain
             Else
                 stamper.Close()
             End If
+            output.Close()
 
         Catch ex As Exception
             Return "Error:" & ex.Message.ToString
