@@ -110,7 +110,20 @@ L0:
     Public Function SaveMA(ByVal VarI As Integer, ByVal VarSP As String, ByVal VarMF As String) As String
         On Error GoTo L0
         Dim RetVal As String = ""
-
+        If Right(VarSP, 1) <> "\" Then
+            VarSP = VarSP & "\"
+        End If
+        If Directory.Exists(VarSP) Then
+        Else
+            Directory.CreateDirectory(VarSP)
+        End If
+        If ConT = "OP" Then
+            File.WriteAllBytes(VarSP & VarMF, ConOP.GetMessageAsBytes(VarI))
+        ElseIf ConT = "AP" Then
+            ConAP.SaveMessage(VarI, VarSP & VarMF)
+        ElseIf ConT = "AI" Then
+            ConAI.SaveMessage(VarI, VarSP & VarMF)
+        End If
         Return "OK"
 L0:
         Return "ERROR:" & Err.Description
