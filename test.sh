@@ -21,4 +21,5 @@ openssl x509 -in $T/cert/cert.pem -outform DER -out $T/cert/signer.cer
 export TEST_CERT_SERIAL=$(openssl x509 -in $T/cert/cert.pem -noout -serial | cut -d= -f2)
 certmgr -add -c My $T/cert/signer.cer > /dev/null
 certmgr -importKey -c -p $TEST_PFX_PASS My $TEST_PFX > /dev/null
-dotnet test Backend.slnx
+dotnet build Backend.slnx
+dotnet test Backend.slnx --no-build
