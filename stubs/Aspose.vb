@@ -12,8 +12,9 @@ Namespace Aspose.Network
         Connect
     End Enum
 
-    ' What both clients share: the account given when made, logged in to by Connect.
-    Public MustInherit Class MailClient
+    ' What both clients share: the account given when made, logged in to by Connect, and the
+    ' messages of the mailbox (or of the selected IMAP folder), each read as TInfo.
+    Public MustInherit Class MailClient(Of TInfo As {MessageInfo, New})
         Protected ReadOnly Client As MailService
         Private ReadOnly Host As String, Port As Integer, User As String, Password As String
 
@@ -45,6 +46,18 @@ Namespace Aspose.Network
             Client.Disconnect(True)
         End Sub
 
+        Public Function ListMessages() As List(Of TInfo)
+            Return Enumerable.Range(1, Count).Select(Function(n) ListMessage(n)).ToList()
+        End Function
+
+        Public Function ListMessage(ByVal sequenceNumber As Integer) As TInfo
+            Dim info As New TInfo()
+            For Each h As Header In GetHeaders(sequenceNumber - 1)
+                info.Headers.Add(h.Field, h.Value)
+            Next
+            Return info
+        End Function
+
         ' Writes the message as the server sends it.
         Public Sub SaveMessage(ByVal sequenceNumber As Integer, ByVal fileName As String)
             Using raw As Stream = GetStream(sequenceNumber - 1), target As FileStream = File.Create(fileName)
@@ -52,29 +65,20 @@ Namespace Aspose.Network
             End Using
         End Sub
 
+        ' Indexes here count from 0, as in MailKit.
+        Protected MustOverride ReadOnly Property Count As Integer
+        Protected MustOverride Function GetHeaders(ByVal index As Integer) As HeaderList
         Protected MustOverride Function GetStream(ByVal index As Integer) As Stream
-
-        Protected Shared Function ToCollection(ByVal headers As HeaderList) As NameValueCollection
-            Dim all As New NameValueCollection()
-            For Each h As Header In headers
-                all.Add(h.Field, h.Value)
-            Next
-            Return all
-        End Function
     End Class
 
     Public Class MessageInfo
-        Public Sub New(ByVal headers As NameValueCollection)
-            Me.Headers = headers
-        End Sub
-
-        Public ReadOnly Property Headers As NameValueCollection
+        Public ReadOnly Property Headers As New NameValueCollection()
     End Class
 End Namespace
 
 Namespace Aspose.Network.Pop3
     Public Class Pop3Client
-        Inherits MailClient
+        Inherits MailClient(Of Pop3MessageInfo)
 
         Public Sub New(ByVal host As String, ByVal port As Integer, ByVal user As String, ByVal password As String)
             MyBase.New(New MailKit.Net.Pop3.Pop3Client(), host, port, user, password)
@@ -86,12 +90,14 @@ Namespace Aspose.Network.Pop3
             End Get
         End Property
 
-        Public Function ListMessages() As List(Of Pop3MessageInfo)
-            Return Enumerable.Range(1, Pop3.Count).Select(Function(n) ListMessage(n)).ToList()
-        End Function
+        Protected Overrides ReadOnly Property Count As Integer
+            Get
+                Return Pop3.Count
+            End Get
+        End Property
 
-        Public Function ListMessage(ByVal sequenceNumber As Integer) As Pop3MessageInfo
-            Return New Pop3MessageInfo(ToCollection(Pop3.GetMessageHeaders(sequenceNumber - 1)))
+        Protected Overrides Function GetHeaders(ByVal index As Integer) As HeaderList
+            Return Pop3.GetMessageHeaders(index)
         End Function
 
         Protected Overrides Function GetStream(ByVal index As Integer) As Stream
@@ -101,16 +107,12 @@ Namespace Aspose.Network.Pop3
 
     Public Class Pop3MessageInfo
         Inherits MessageInfo
-
-        Public Sub New(ByVal headers As NameValueCollection)
-            MyBase.New(headers)
-        End Sub
     End Class
 End Namespace
 
 Namespace Aspose.Network.Imap
     Public Class ImapClient
-        Inherits MailClient
+        Inherits MailClient(Of ImapMessageInfo)
 
         Private Folder As IMailFolder
 
@@ -126,12 +128,14 @@ Namespace Aspose.Network.Imap
             FolderPath = path
         End Sub
 
-        Public Function ListMessages() As List(Of ImapMessageInfo)
-            Return Enumerable.Range(1, Folder.Count).Select(Function(n) ListMessage(n)).ToList()
-        End Function
+        Protected Overrides ReadOnly Property Count As Integer
+            Get
+                Return Folder.Count
+            End Get
+        End Property
 
-        Public Function ListMessage(ByVal sequenceNumber As Integer) As ImapMessageInfo
-            Return New ImapMessageInfo(ToCollection(Folder.GetHeaders(sequenceNumber - 1)))
+        Protected Overrides Function GetHeaders(ByVal index As Integer) As HeaderList
+            Return Folder.GetHeaders(index)
         End Function
 
         Protected Overrides Function GetStream(ByVal index As Integer) As Stream
@@ -141,9 +145,5 @@ Namespace Aspose.Network.Imap
 
     Public Class ImapMessageInfo
         Inherits MessageInfo
-
-        Public Sub New(ByVal headers As NameValueCollection)
-            MyBase.New(headers)
-        End Sub
     End Class
 End Namespace
