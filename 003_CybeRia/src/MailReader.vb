@@ -110,13 +110,7 @@ L0:
     Public Function SaveMA(ByVal VarI As Integer, ByVal VarSP As String, ByVal VarMF As String) As String
         On Error GoTo L0
         Dim RetVal As String = ""
-        If Right(VarSP, 1) <> "\" Then
-            VarSP = VarSP & "\"
-        End If
-        If Directory.Exists(VarSP) Then
-        Else
-            Directory.CreateDirectory(VarSP)
-        End If
+        VarSP = SaveFolder(VarSP)
         If ConT = "OP" Then
             File.WriteAllBytes(VarSP & VarMF, ConOP.GetMessageAsBytes(VarI))
         ElseIf ConT = "AP" Then
@@ -134,13 +128,7 @@ L0:
         Dim msg As OpenPop.Mime.Message = ConOP.GetMessage(MsgId)
         ' File names are joined by plain concatenation, and AttachmentPath relies on the folder
         ' path ending in a separator.
-        If Right(sSavePath, 1) <> "\" Then
-            sSavePath = sSavePath & "\"
-        End If
-        If Directory.Exists(sSavePath) Then
-        Else
-            Directory.CreateDirectory(sSavePath)
-        End If
+        sSavePath = SaveFolder(sSavePath)
 
         ' The whole-message body is tried first, then the first HTML part, then plain text saved
         ' as .txt. If an HTML part exists but its body is Nothing, no body file is written.
@@ -176,6 +164,17 @@ L0:
 ' empty string.
 L0:
         Return Err.Description
+    End Function
+    ' Ends the folder path in "\" and makes the folder, so that file names can be appended to it.
+    Private Shared Function SaveFolder(ByVal sSavePath As String) As String
+        If Right(sSavePath, 1) <> "\" Then
+            sSavePath = sSavePath & "\"
+        End If
+        If Directory.Exists(sSavePath) Then
+        Else
+            Directory.CreateDirectory(sSavePath)
+        End If
+        Return sSavePath
     End Function
     Private Shared Function AttachmentPath(ByVal sSavePath As String, ByVal sFileName As String) As String
         Dim sBase As String = Path.GetFullPath(sSavePath)
