@@ -4,13 +4,10 @@ Imports iTextSharp.text.pdf
 Imports Xunit
 
 Public Class DalneTecTests
-    Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dalnetec-" & Guid.NewGuid().ToString("N"))).FullName
+    Inherits PdfTest
+
     Private ReadOnly Pfx As String = Environment.GetEnvironmentVariable("TEST_PFX")
     Private ReadOnly PfxPass As String = Environment.GetEnvironmentVariable("TEST_PFX_PASS")
-
-    Private Function F(ByVal name As String) As String
-        Return Path.Combine(Dir, name)
-    End Function
 
     Private Function Ready() As DalneTec.ClsMain
         Dim d As New DalneTec.ClsMain()

@@ -36,3 +36,12 @@ Public Module TestPdf
         Return s
     End Function
 End Module
+
+' A new folder for each test, for the PDFs it makes and reads.
+Public MustInherit Class PdfTest
+    Protected ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "pdf-" & Guid.NewGuid().ToString("N"))).FullName
+
+    Protected Function F(ByVal name As String) As String
+        Return Path.Combine(Dir, name)
+    End Function
+End Class

@@ -2,11 +2,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class ValleRiaTests
-    Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "valleria-" & Guid.NewGuid().ToString("N"))).FullName
-
-    Private Function F(ByVal name As String) As String
-        Return Path.Combine(Dir, name)
-    End Function
+    Inherits PdfTest
 
     Private Function Ready() As ValleRia.ValleRia
         Dim v As New ValleRia.ValleRia()
