@@ -73,6 +73,10 @@ Public Class ValleRiaTests
         Ready().CopyPdfFile(TestPdf.Make(F("a.pdf"), 300, 400), "", F("e.pdf"), "secret", "", True)
         Assert.ThrowsAny(Of Exception)(Function() New iTextSharp.text.pdf.PdfReader(F("e.pdf")))
         Assert.Equal(New Integer() {300, 400}, TestPdf.Widths(F("e.pdf"), "secret"))
+        Dim r As New iTextSharp.text.pdf.PdfReader(F("e.pdf"), System.Text.Encoding.UTF8.GetBytes("secret"))
+        Assert.Equal(iTextSharp.text.pdf.PdfWriter.ENCRYPTION_AES_128, r.GetCryptoMode())
+        Assert.False(r.IsOpenedWithFullPermissions)
+        r.Close()
     End Sub
 
     <Fact>
