@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net.NetworkInformation
 Imports Xunit
 
 Public Class CybeRiaTests
@@ -38,6 +39,9 @@ Public Class CybeRiaTests
         Assert.Equal("OK", m.SaveMA(1, folder, "one.eml"))
         Assert.Equal(Raw1, File.ReadAllText(Path.Combine(folder, "one.eml")))
         Assert.Equal("", m.CloseMB())
+        Dim port As Integer = CInt(Environment.GetEnvironmentVariable(If(type = "AI", "TEST_IMAP_PORT", "TEST_POP3_PORT")))
+        Assert.DoesNotContain(IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections(),
+                              Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = TcpState.Established)
     End Sub
 
     <Fact>
@@ -56,5 +60,6 @@ Public Class CybeRiaTests
         Assert.Equal("", m.GetMessage(2, plain))
         Assert.Equal("Just text", File.ReadAllText(Path.Combine(plain, "EvbeNorMsg.txt")))
         Assert.Equal("SAG,RALVOLIO", File.ReadAllText(Path.Combine(plain, "EvbeNorAttch.csv")).TrimEnd())
+        m.CloseMB()
     End Sub
 End Class

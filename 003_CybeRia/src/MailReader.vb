@@ -163,6 +163,7 @@ L0:
 ' Here an error returns the bare description without the "ERROR:" prefix, and success returns an
 ' empty string.
 L0:
+        If sw IsNot Nothing Then sw.Close()
         Return Err.Description
     End Function
     ' Ends the folder path in "\" and makes the folder, so that file names can be appended to it.
@@ -191,10 +192,13 @@ L0:
         Dim RetVal As String = ""
 
         If ConT = "OP" Then
+            If Not ConOP Is Nothing AndAlso ConOP.Connected Then ConOP.Disconnect()
             ConOP = Nothing
         ElseIf ConT = "AP" Then
+            If Not ConAP Is Nothing AndAlso ConAP.State <> Aspose.Network.ConnectionState.Disconnect Then ConAP.Disconnect()
             ConAP = Nothing
         ElseIf ConT = "AI" Then
+            If Not ConAI Is Nothing AndAlso ConAI.State <> Aspose.Network.ConnectionState.Disconnect Then ConAI.Disconnect()
             ConAI = Nothing
         End If
 
