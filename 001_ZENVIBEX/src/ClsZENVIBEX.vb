@@ -76,9 +76,11 @@ Imports ZENVIBEX.ClsZENVIBEX
 
         End If
 
+        Dim vMsg As System.Net.Mail.MailMessage = Nothing
+
         Try
 
-            Dim vMsg As New System.Net.Mail.MailMessage()
+            vMsg = New System.Net.Mail.MailMessage()
 
             vMsg.From = New System.Net.Mail.MailAddress(EmailFrom, AcNameFrom)
             vMsg.Subject = MsgSubject
@@ -187,7 +189,7 @@ Imports ZENVIBEX.ClsZENVIBEX
                 Next i
             End If
 
-            vMsg.ReplyTo = New System.Net.Mail.MailAddress(EmailReplyTo)
+            If EmailReplyTo <> "" Then vMsg.ReplyTo = New System.Net.Mail.MailAddress(EmailReplyTo)
 
             If UBound(vCID) > 0 Then
 
@@ -215,13 +217,16 @@ Imports ZENVIBEX.ClsZENVIBEX
 
             MC.Send(vMsg)
 
-            vMsg.Dispose()
-
             MRet = "SUCCESS"
 
         Catch MyEx As Exception
 
             MRet = "ERROR : " & MyEx.Message
+
+        Finally
+
+            ' Disposing releases the attachment and inline image files, also when the send fails.
+            If vMsg IsNot Nothing Then vMsg.Dispose()
 
         End Try
 
