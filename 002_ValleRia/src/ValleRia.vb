@@ -224,7 +224,7 @@ Public Class ValleRia
         Dim pdfRd As PdfReader = New PdfReader(SrcFilePath, System.Text.Encoding.UTF8.GetBytes(SrcFilePass))
         Dim pdfSt As PdfStamper = New PdfStamper(pdfRd, New FileStream(DestFilePath, FileMode.Create))
         ' Build Encryption 
-        pdfSt.SetEncryption(PdfWriter.ENCRYPTION_AES_128, DestFilePass, DestFilePassA, IIf(DestFilePrintFlag, 4, 1))
+        pdfSt.SetEncryption(PdfWriter.ENCRYPTION_AES_128, DestFilePass, DestFilePassA, IIf(DestFilePrintFlag, PdfWriter.ALLOW_DEGRADED_PRINTING, 1))
         pdfSt.Close()
         pdfRd.Close()
     End Sub

@@ -230,8 +230,8 @@ Public Class ClsMain
 
                 cb.BeginText()
                 cb.SetFontAndSize(font, 7)
-                cb.ShowTextAligned(2, "Page " & i & " of", 534, 24.3, 0)
-                cb.ShowTextAligned(0, " " & reader.NumberOfPages, 534, 24.3, 0)
+                cb.ShowTextAligned(PdfContentByte.ALIGN_RIGHT, "Page " & i & " of", 534, 24.3, 0)
+                cb.ShowTextAligned(PdfContentByte.ALIGN_LEFT, " " & reader.NumberOfPages, 534, 24.3, 0)
                 cb.EndText()
             Next
 
@@ -252,7 +252,7 @@ Public Class ClsMain
         Try
             Dim reader As PdfReader = New PdfReader(SrcFilePath)
             Dim stamper As PdfStamper = New PdfStamper(reader, New FileStream(DestFilePath, FileMode.Create))
-            stamper.SetEncryption(PdfWriter.ENCRYPTION_AES_128, DestFilePass, IIf(DestFilePassA = "", DestFilePass, DestFilePassA), IIf(DestFilePrintFlag, 4, 1))
+            stamper.SetEncryption(PdfWriter.ENCRYPTION_AES_128, DestFilePass, IIf(DestFilePassA = "", DestFilePass, DestFilePassA), IIf(DestFilePrintFlag, PdfWriter.ALLOW_DEGRADED_PRINTING, 1))
             stamper.Close()
             reader.Close()
         Catch ex As Exception
