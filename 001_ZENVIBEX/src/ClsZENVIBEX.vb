@@ -104,8 +104,6 @@ Imports ZENVIBEX.ClsZENVIBEX
 
                 For i = 0 To UBound(vAtch)
 
-                    vCID1 = 0
-
                     vCID1 = InStr(vAtch(i), "@CID=")
 
                     ' Only an entry with a path before "@CID=" counts as inline. An entry that
@@ -202,7 +200,6 @@ Imports ZENVIBEX.ClsZENVIBEX
                 Dim vCID1 As Int64
 
                 For i = 1 To UBound(vCID)
-                    vCID1 = 0
                     vCID1 = InStr(vCID(i), "@CID=")
                     ' "C:\logo.png@CID=logo" loads C:\logo.png with Content-ID "logo". The +5
                     ' skips the five characters of "@CID=".

@@ -41,7 +41,6 @@ Public Class ValleRia
         PS = Stamper
     End Sub
     Public Sub CopyBlankPDF(ByVal sFile As String, ByVal dFile As String)
-        Dim cb As PdfContentByte
         Dim document As Document
         Dim page As Integer, n As Integer
         Dim reader As PdfReader, writer As PdfWriter
@@ -56,7 +55,6 @@ Public Class ValleRia
         writer = PdfWriter.GetInstance(document, New FileStream(dFile, FileMode.CreateNew))
         document.Open()
         ' step 3: main action
-        cb = writer.DirectContent
         reader = New PdfReader(sFile)
         n = reader.NumberOfPages
         For page = 1 To n

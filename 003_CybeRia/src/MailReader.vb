@@ -77,7 +77,6 @@ L0:
     End Function
     Public Function GetMHI(ByVal VarI As Integer) As String
         On Error GoTo L0
-        Dim RetVal As String = ""
         Dim RetMI As String = ""
         If ConT = "OP" Then
             Dim oldMsgHdr As OpenPop.Mime.Header.MessageHeader = ConOP.GetMessageHeaders(VarI)
@@ -109,7 +108,6 @@ L0:
     End Function
     Public Function SaveMA(ByVal VarI As Integer, ByVal VarSP As String, ByVal VarMF As String) As String
         On Error GoTo L0
-        Dim RetVal As String = ""
         VarSP = SaveFolder(VarSP)
         If ConT = "OP" Then
             File.WriteAllBytes(VarSP & VarMF, ConOP.GetMessageAsBytes(VarI))
@@ -171,8 +169,7 @@ L0:
         If Right(sSavePath, 1) <> "\" Then
             sSavePath = sSavePath & "\"
         End If
-        If Directory.Exists(sSavePath) Then
-        Else
+        If Not Directory.Exists(sSavePath) Then
             Directory.CreateDirectory(sSavePath)
         End If
         Return sSavePath

@@ -40,8 +40,7 @@ Public Class ClsMain
     End Sub
 
     Public Function GetMyDllVersion() As Integer
-        Dim Flag As Integer = 1
-        Return Flag
+        Return 1
     End Function
 
     Public Sub SetNewOptions(ByVal vFlagPageNoForNewPartB As Boolean, ByVal vFlagSigCertLevel1OnFile As Integer)
@@ -50,7 +49,6 @@ Public Class ClsMain
     End Sub
 
     Public Function SelectPfxCert(ByVal VarPfxFile As String, ByVal VarPfxPass As String) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Try
@@ -80,14 +78,13 @@ Public Class ClsMain
             CertType = 2
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
     End Function
 
     Public Function SelectStoreCert(ByVal VarNM As String, ByVal VarSN As String) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Try
@@ -116,7 +113,7 @@ Public Class ClsMain
             CertType = 1
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
@@ -124,7 +121,6 @@ Public Class ClsMain
 
 
     Public Function MergeAndSignPDFs(ByVal sFile1 As String, ByVal sFile2 As String, ByVal dFile As String, ByVal FlagMergePgNo As Boolean, ByVal DestFilePass As String, ByVal DestFilePassA As String, ByVal DestFilePrintFlag As Boolean, ByVal FlagSignOnFile As Integer) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Dim cb As PdfContentByte
@@ -189,7 +185,6 @@ Public Class ClsMain
                 If MyResultInner <> "OK" Then Return "SignDocument:" & MyResultInner
                 If FlagSignOnFile = 3 Then
                     dFile = Left(dFile, Len(dFile) - 4) & "_S0.PDF"
-                    MyResultInner = ""
                     MyResultInner = SignDocument("MyDigSign2", dFile, DestFilePass, _
                     Left(dFile, Len(dFile) - 5) & ".PDF", "", "", _
                     IIf(FlagSigCertLevel1OnFile = 1, NoOfPagesFile1, 0), _
@@ -199,14 +194,13 @@ Public Class ClsMain
             End If
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
     End Function
 
     Public Function InsertPageNos(ByVal sFile As String, ByVal dFile As String, Optional ByVal vNoOfPagesFile1 As Integer = 0) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Try
@@ -239,14 +233,13 @@ Public Class ClsMain
             reader.Close()
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
     End Function
 
     Public Function SetPassword(ByVal SrcFilePath As String, ByVal DestFilePath As String, ByVal DestFilePass As String, ByVal DestFilePassA As String, ByVal DestFilePrintFlag As Boolean) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Try
@@ -256,14 +249,13 @@ Public Class ClsMain
             stamper.Close()
             reader.Close()
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
     End Function
 
     Public Function SignDocument(ByVal FldName As String, ByVal inputPDF As String, ByVal PassInputPDF As String, ByVal OutputPDF As String, ByVal SigReason As String, ByVal SigLocation As String, ByVal signatureOnPage As Integer, Optional ByVal sigCertLevel As Integer = 1) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
         If CertType <= 0 Then Return "Error:No Certificate"
 
@@ -308,7 +300,6 @@ Public Class ClsMain
                 Dim len As Integer = 0
                 Dim sha As System.Security.Cryptography.HashAlgorithm = New SHA1CryptoServiceProvider()
                 Dim s As Stream = appearance.RangeStream
-                len = 0
                 Do
                     len = s.Read(buf, 0, 8192)
                     If len <= 0 Then Exit Do
@@ -328,7 +319,7 @@ Public Class ClsMain
             output.Close()
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
@@ -344,7 +335,6 @@ Public Class ClsMain
     End Function
 
     Public Function MergeMultiplePDFs(ByVal dFile As String, ByVal sFile As String) As String
-        Dim Flag As String = ""
         If LicInf <> "DARETOCRACKME!" Then Return "Error:Invalid Call"
 
         Try
@@ -376,7 +366,7 @@ Public Class ClsMain
             End If
 
         Catch ex As Exception
-            Return "Error:" & ex.Message.ToString
+            Return "Error:" & ex.Message
         End Try
 
         Return "OK"
