@@ -48,13 +48,11 @@ Public Class ValleRia
             Err.Raise(100, , "Initialization Failed.")
             Exit Sub
         End If
-        ' step 2: creation of the document and the writer
         document = New Document
         ' CreateNew throws if dFile already exists, unlike OpenPdf and CopyPdfFile, which
         ' overwrite.
         writer = PdfWriter.GetInstance(document, New FileStream(dFile, FileMode.CreateNew))
         document.Open()
-        ' step 3: main action
         reader = New PdfReader(sFile)
         n = reader.NumberOfPages
         For page = 1 To n
@@ -62,7 +60,6 @@ Public Class ValleRia
             document.NewPage()
             document.Add(New Chunk(""))
         Next
-        ' step 4: cleaning up
         reader.Close()
         document.Close()
         writer.Close()
@@ -82,12 +79,10 @@ Public Class ValleRia
             Exit Sub
         End If
 
-        ' step 2: creation of the document and the writer
         document = New Document
         writer = PdfWriter.GetInstance(document, New FileStream(dFile, FileMode.CreateNew))
         document.Open()
 
-        ' step 3: main action
         cb = writer.DirectContent
         reader = New PdfReader(sFile1)
         n = reader.NumberOfPages
@@ -120,7 +115,6 @@ Public Class ValleRia
                 cb.AddTemplate(pageImport, 1, 0, 0, 1, 0, 0)
             End If
         Next
-        ' step 4: cleaning up
         reader.Close()
         document.Close()
         writer.Close()
@@ -141,12 +135,10 @@ Public Class ValleRia
             Exit Sub
         End If
 
-        ' step 2: creation of the document and the writer
         document = New Document
         writer = PdfWriter.GetInstance(document, New FileStream(dFile, FileMode.CreateNew))
         document.Open()
 
-        ' step 3: main action
         cb = writer.DirectContent
         reader = New PdfReader(sFile)
         n = reader.NumberOfPages
@@ -165,7 +157,6 @@ Public Class ValleRia
                 End If
             End If
         Next
-        ' step 4: cleaning up
         reader.Close()
         document.Close()
         writer.Close()
@@ -241,7 +232,6 @@ Public Class ValleRia
             MergeWriter = New PdfCopy(MergeDoc, New FileStream(dFile, FileMode.CreateNew))
             MergeDoc.Open()
         End If
-        'step 3: main action
         If sFile <> "" Then
             reader = New PdfReader(sFile)
             n = reader.NumberOfPages
@@ -252,7 +242,6 @@ Public Class ValleRia
             Next
             reader.Close()
         End If
-        'step 4: cleaning up
         If dFile = "" And sFile = "" Then
             MergeDoc.Close()
             MergeWriter.Close()
