@@ -1,8 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Net
-Imports ZENVIBEX.ClsZENVIBEX
-
-
 ''' <summary>
 ''' COM-visible mail sender. The three GUIDs here must match the constants below, and registered COM
 ''' clients bind to them, so changing any of them breaks existing callers.

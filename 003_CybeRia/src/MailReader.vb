@@ -2,9 +2,6 @@ Imports OpenPop
 Imports Aspose
 Imports System
 Imports System.IO
-Imports System.Threading
-Imports System.Runtime.InteropServices.Marshal
-Imports System.Runtime.InteropServices
 <ComClass(MailReader.ClassId, MailReader.InterfaceId, MailReader.EventsId)> _
 Public Class MailReader
     Public Const ClassId As String = "70ec572b-4bbd-47a9-9ed2-06acf07b6a7c"

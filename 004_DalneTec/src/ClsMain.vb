@@ -2,13 +2,9 @@ Imports System
 Imports System.IO
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
-Imports iTextSharp.text.html
-Imports iTextSharp.text.xml
-Imports System.Drawing.Printing
 Imports System.Security.Cryptography.Pkcs
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Text
 Imports Org.BouncyCastle.Pkcs
 Imports Org.BouncyCastle.X509
 Imports Org.BouncyCastle.Crypto
