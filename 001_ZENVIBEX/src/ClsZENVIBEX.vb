@@ -95,15 +95,15 @@
                 Dim vAtch(0 To 0) As String
                 vAtch = Split(MsgAtch, ";")
 
-                Dim vCID1 As Int64
+                Dim vCIDPos As Int64
 
                 For i = 0 To UBound(vAtch)
 
-                    vCID1 = InStr(vAtch(i), "@CID=")
+                    vCIDPos = InStr(vAtch(i), "@CID=")
 
                     ' Only an entry with a path before "@CID=" counts as inline. An entry that
                     ' starts with the marker is added as an ordinary attachment.
-                    If vCID1 > 1 Then
+                    If vCIDPos > 1 Then
                         ReDim Preserve vCID(0 To UBound(vCID) + 1)
                         vCID(UBound(vCID)) = vAtch(i)
                     Else
@@ -192,14 +192,14 @@
                 ' MsgBodyHTML, so the linked images have a view to belong to.
                 vView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(vMsg.Body, Nothing, "text/" & IIf(MsgBodyHTML, "html", "plain"))
 
-                Dim vCID1 As Int64
+                Dim vCIDPos As Int64
 
                 For i = 1 To UBound(vCID)
-                    vCID1 = InStr(vCID(i), "@CID=")
+                    vCIDPos = InStr(vCID(i), "@CID=")
                     ' "C:\logo.png@CID=logo" loads C:\logo.png with Content-ID "logo". The +5
                     ' skips the five characters of "@CID=".
-                    vView.LinkedResources.Add(New System.Net.Mail.LinkedResource(Left(vCID(i), vCID1 - 1)))
-                    vView.LinkedResources(vView.LinkedResources.Count - 1).ContentId = Mid(vCID(i), vCID1 + 5)
+                    vView.LinkedResources.Add(New System.Net.Mail.LinkedResource(Left(vCID(i), vCIDPos - 1)))
+                    vView.LinkedResources(vView.LinkedResources.Count - 1).ContentId = Mid(vCID(i), vCIDPos + 5)
                     vView.LinkedResources(vView.LinkedResources.Count - 1).TransferEncoding = System.Net.Mime.TransferEncoding.Base64
                 Next i
 

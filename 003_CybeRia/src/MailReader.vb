@@ -76,14 +76,14 @@ L0:
         On Error GoTo L0
         Dim RetMI As String = ""
         If ConT = "OP" Then
-            Dim oldMsgHdr As OpenPop.Mime.Header.MessageHeader = ConOP.GetMessageHeaders(VarI)
-            RetMI = oldMsgHdr.MessageId
-            RetMI = RetMI & "|" & oldMsgHdr.From.ToString
+            Dim msgHdr As OpenPop.Mime.Header.MessageHeader = ConOP.GetMessageHeaders(VarI)
+            RetMI = msgHdr.MessageId
+            RetMI = RetMI & "|" & msgHdr.From.ToString
             ' Only the first recipient is taken, and a message with no To header ends in the error
             ' path. The AP and AI branches omit To and return four fields instead of five.
-            RetMI = RetMI & "|" & oldMsgHdr.To(0).Address.ToString
-            RetMI = RetMI & "|" & oldMsgHdr.Subject
-            RetMI = RetMI & "|" & oldMsgHdr.Date
+            RetMI = RetMI & "|" & msgHdr.To(0).Address.ToString
+            RetMI = RetMI & "|" & msgHdr.Subject
+            RetMI = RetMI & "|" & msgHdr.Date
         ElseIf ConT = "AP" Then
             Dim pi As Aspose.Network.Pop3.Pop3MessageInfo
             pi = ConAP.ListMessage(VarI)
@@ -139,10 +139,10 @@ L0:
             End If
         End If
 
-        Dim sigfile As String = sSavePath & "EvbeNorAttch.csv"
+        Dim attachListFile As String = sSavePath & "EvbeNorAttch.csv"
         Dim sw As StreamWriter = Nothing
         ' False overwrites any list left by an earlier call.
-        sw = My.Computer.FileSystem.OpenTextFileWriter(sigfile, False)
+        sw = My.Computer.FileSystem.OpenTextFileWriter(attachListFile, False)
 
         ' With no attachments the list still gets one placeholder row, so the file is never empty.
         If msg.FindAllAttachments().Count = 0 Then

@@ -64,11 +64,11 @@ Public Class ClsMain
             End While
 
             pvtkey = store1.GetKey(primary_alias).Key
-            Dim foundf_certificate_chain() As X509CertificateEntry = store1.GetCertificateChain(primary_alias)
-            ReDim certchain(foundf_certificate_chain.Length - 1)
+            Dim found_certificate_chain() As X509CertificateEntry = store1.GetCertificateChain(primary_alias)
+            ReDim certchain(found_certificate_chain.Length - 1)
 
-            For i As Integer = 0 To foundf_certificate_chain.Length - 1
-                certchain(i) = foundf_certificate_chain(i).Certificate
+            For i As Integer = 0 To found_certificate_chain.Length - 1
+                certchain(i) = found_certificate_chain(i).Certificate
             Next
 
             CertType = 2
